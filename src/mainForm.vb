@@ -1,0 +1,132 @@
+Imports System.Net
+Imports ICSharpCode.SharpZipLib
+Imports System.IO
+
+Public Class mainForm
+    Delegate Sub ChangeTextsSafe(ByVal length As Long, ByVal position As Integer, ByVal percent As Integer, ByVal speed As Double)
+    Delegate Sub DownloadCompleteSafe(ByVal cancelled As Boolean)
+
+    Sub DownloadComplete(ByVal cancelled As Boolean)
+        If cancelled Then
+            Label4update.Text = "Cancelled"
+        Else
+            Label4update.Text = "Successfully downloaded"
+        End If
+        Me.ProgressBar1update.Value = 0
+        Label4update.Text = ""
+        If done = "Yes" Then
+            Unpack()
+            Me.Hide()
+            MessageBox.Show("Please Click OK and restart CryTools", "Update successful")
+            Application.Exit()
+        End If
+        btnstartupdate.Enabled = True
+    End Sub
+
+    Sub ChangeTexts(ByVal length As Long, ByVal position As Integer, ByVal percent As Integer, ByVal speed As Double)
+        Label4update.Text = "Downloaded " & Math.Round(position / 1024, 2) & " KB of " & Math.Round(length / 1024, 2) & "KB (" & Me.ProgressBar1update.Value & "%)"
+        Me.ProgressBar1update.Value = percent
+    End Sub
+
+    Private Sub BackgroundWorker1_DoWork(ByVal sender As System.Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles BackgroundWorker1.DoWork
+        Dim response As Net.HttpWebResponse
+        Dim request As Net.HttpWebRequest
+        Try
+            request = WebRequest.Create(txtFileName)
+            response = request.GetResponse
+        Catch ex As Exception
+            MessageBox.Show("An error occurred while downloading file. Possibe causes:" & ControlChars.CrLf & "1) File doesn't exist" & ControlChars.CrLf & "2) Remote server error", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            Dim cc As New DownloadCompleteSafe(AddressOf DownloadComplete)
+            Invoke(cc, True)
+            Exit Sub
+        End Try
+        Dim resplength As Long = response.ContentLength
+        Dim cc2 As New ChangeTextsSafe(AddressOf ChangeTexts)
+        Invoke(cc2, New Object() {resplength, 0, 0, 0})
+        Dim writer As New IO.FileStream(whereToSave, IO.FileMode.Create)
+        Dim timer As New Stopwatch
+        Dim speed As Double = -1
+        Dim timercount As Integer = 0
+        Dim position As Integer
+        Do While True
+            If Me.BackgroundWorker1.CancellationPending Then
+                Exit Do
+            End If
+            timer.Start()
+            Dim buffer(4095) As Byte
+            Dim innerPos As Integer = response.GetResponseStream.Read(buffer, 0, 4096)
+            position += innerPos
+            Dim procent As Int16 = Math.Round(CDbl(position) * 100 / CDbl(resplength))
+            Invoke(cc2, New Object() {resplength, position, procent, speed})
+            If innerPos = 0 Then Exit Do
+            writer.Write(buffer, 0, innerPos)
+            timer.Stop()
+            timercount += 1
+            If timercount >= 5 Then
+                speed = 20 * 1024 / (timer.ElapsedMilliseconds / 1000)
+                timer.Reset()
+                timercount = 0
+            End If
+        Loop
+
+        response.GetResponseStream.Close()
+        writer.Close()
+
+        If Me.BackgroundWorker1.CancellationPending Then
+            File.Delete(whereToSave)
+            Dim cc3 As New DownloadCompleteSafe(AddressOf DownloadComplete)
+            Invoke(cc3, True)
+        Else
+            Dim cc4 As New DownloadCompleteSafe(AddressOf DownloadComplete)
+            Try
+                Invoke(cc4, False)
+            Catch ex As Exception
+            End Try
+        End If
+    End Sub
+    Private Sub mainForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
+        Try
+            c2 = GetSetting("CryTools", "ConfigPaths", "Version", "")
+        Catch ex As Exception
+        End Try
+        Label4update.Text = ""
+        MyAppPath = Application.StartupPath()
+        MyAppPath &= "\Crytools\update.txt"
+        txtFileName = "http://www.crytools-updates.example/CryToolsRelease/update.txt"
+        whereToSave = MyAppPath
+        BackgroundWorker1.RunWorkerAsync()
+    End Sub
+
+    Private Sub btnCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+        BackgroundWorker1.CancelAsync()
+    End Sub
+
+    Private Sub btnstartupdate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnstartupdate.Click
+        btnstartupdate.Enabled = False
+        done = "No"
+        Dim CurrentVer As Decimal = c2
+        Dim sr As New StreamReader(MyAppPath)
+        strContents = sr.ReadToEnd
+        sr.Close()
+        strContents = strContents.Substring(0, 3)
+        Dim NewVer As Decimal = strContents
+        If CurrentVer = NewVer Then
+            MessageBox.Show("No update required or available")
+            Me.Close()
+        End If
+        If CurrentVer < NewVer Then
+            done = "Yes"
+            Me.Label1update.Text = "Please wait, downloading update..."
+            txtFileName = "http://www.crytools-updates.example/CryToolsRelease/New/Release.zip"
+            whereToSave = Application.StartupPath & "\CryTools\LastestUpdate\Release.zip"
+            BackgroundWorker1.RunWorkerAsync()
+        End If
+        If CurrentVer > NewVer Then
+            done = "Yes"
+            Me.Label1update.Text = "Please wait, downloading rollback..."
+            txtFileName = "http://www.crytools-updates.example/CryToolsRelease/New/Release.zip"
+            whereToSave = Application.StartupPath & "\CryTools\LastestUpdate\Release.zip"
+            BackgroundWorker1.RunWorkerAsync()
+        End If
+    End Sub
+End Class
