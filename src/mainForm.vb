@@ -91,7 +91,7 @@ Public Class mainForm
         End Try
         Label4update.Text = ""
         MyAppPath = Application.StartupPath()
-        MyAppPath &= "\Crytools\update.txt"
+        MyAppPath &= "\CryTools\update.txt"
         txtFileName = "http://www.crytools-updates.example/CryToolsRelease/update.txt"
         whereToSave = MyAppPath
         BackgroundWorker1.RunWorkerAsync()
