@@ -26,8 +26,12 @@ Module UpdateServer
                     status = "200 OK"
                 End If
                 Dim header() As Byte = Encoding.ASCII.GetBytes("HTTP/1.1 " & status & vbCrLf & "Content-Length: " & body.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
-                stream.Write(header, 0, header.Length)
-                stream.Write(body, 0, body.Length)
+                Try
+                    stream.Write(header, 0, header.Length)
+                    stream.Write(body, 0, body.Length)
+                Catch ex As IOException
+                    ' The updater dropped the download (Cancel); go on with the next request.
+                End Try
             End Using
         Loop
     End Sub
