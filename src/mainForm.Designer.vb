@@ -29,6 +29,7 @@ Partial Class mainForm
         Me.SaveFileDialog1 = New System.Windows.Forms.SaveFileDialog
         Me.btnstartupdate = New System.Windows.Forms.Button
         Me.Label1update = New System.Windows.Forms.Label
+        Me.btnCancel = New System.Windows.Forms.Button
         Me.SuspendLayout()
         '
         'ProgressBar1update
@@ -75,11 +76,21 @@ Partial Class mainForm
         Me.Label1update.TabIndex = 11
         Me.Label1update.Text = "Click ""Start Update"" to continue"
         '
+        'btnCancel
+        '
+        Me.btnCancel.Location = New System.Drawing.Point(212, 93)
+        Me.btnCancel.Name = "btnCancel"
+        Me.btnCancel.Size = New System.Drawing.Size(75, 23)
+        Me.btnCancel.TabIndex = 12
+        Me.btnCancel.Text = "Cancel"
+        Me.btnCancel.UseVisualStyleBackColor = True
+        '
         'mainForm
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
-        Me.ClientSize = New System.Drawing.Size(305, 100)
+        Me.ClientSize = New System.Drawing.Size(305, 129)
+        Me.Controls.Add(Me.btnCancel)
         Me.Controls.Add(Me.Label1update)
         Me.Controls.Add(Me.btnstartupdate)
         Me.Controls.Add(Me.Label4update)
@@ -99,4 +110,5 @@ Partial Class mainForm
     Friend WithEvents SaveFileDialog1 As System.Windows.Forms.SaveFileDialog
     Friend WithEvents btnstartupdate As System.Windows.Forms.Button
     Friend WithEvents Label1update As System.Windows.Forms.Label
+    Friend WithEvents btnCancel As System.Windows.Forms.Button
 End Class

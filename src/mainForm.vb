@@ -14,7 +14,7 @@ Public Class mainForm
         End If
         Me.ProgressBar1update.Value = 0
         Label4update.Text = ""
-        If done = "Yes" Then
+        If done = "Yes" AndAlso Not cancelled Then
             Unpack()
             Me.Hide()
             MessageBox.Show("Please Click OK and restart CryTools", "Update successful")
@@ -97,7 +97,7 @@ Public Class mainForm
         BackgroundWorker1.RunWorkerAsync()
     End Sub
 
-    Private Sub btnCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub btnCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCancel.Click
         BackgroundWorker1.CancelAsync()
     End Sub
 
