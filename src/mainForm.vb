@@ -20,11 +20,11 @@ Public Class mainForm
             MessageBox.Show("Please Click OK and restart CryTools", "Update successful")
             Application.Exit()
         End If
-        btnstartupdate.Enabled = True
+        btnstartupdate.Enabled = File.Exists(MyAppPath)
     End Sub
 
     Sub ChangeTexts(ByVal length As Long, ByVal position As Integer, ByVal percent As Integer, ByVal speed As Double)
-        Label4update.Text = "Downloaded " & Math.Round(position / 1024, 2) & " KB of " & Math.Round(length / 1024, 2) & "KB (" & Me.ProgressBar1update.Value & "%)"
+        Label4update.Text = "Downloaded " & Math.Round(position / 1024, 2) & " KB of " & Math.Round(length / 1024, 2) & "KB (" & percent & "%)"
         Me.ProgressBar1update.Value = percent
     End Sub
 
@@ -56,7 +56,7 @@ Public Class mainForm
             Dim buffer(4095) As Byte
             Dim innerPos As Integer = response.GetResponseStream.Read(buffer, 0, 4096)
             position += innerPos
-            Dim procent As Int16 = Math.Round(CDbl(position) * 100 / CDbl(resplength))
+            Dim procent As Int16 = If(resplength > 0, Math.Round(CDbl(position) * 100 / CDbl(resplength)), 0)
             Invoke(cc2, New Object() {resplength, position, procent, speed})
             If innerPos = 0 Then Exit Do
             writer.Write(buffer, 0, innerPos)
@@ -81,12 +81,13 @@ Public Class mainForm
             Try
                 Invoke(cc4, False)
             Catch ex As Exception
+                MessageBox.Show("An error occurred while unpacking the update." & ControlChars.CrLf & ex.GetBaseException.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End Try
         End If
     End Sub
     Private Sub mainForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
         Try
-            c2 = GetSetting("CryTools", "ConfigPaths", "Version", "")
+            c2 = GetSetting("CryTools", "ConfigPaths", "Version", "0")
         Catch ex As Exception
         End Try
         Label4update.Text = ""
@@ -94,6 +95,7 @@ Public Class mainForm
         MyAppPath &= "\CryTools\update.txt"
         txtFileName = "http://www.crytools-updates.example/CryToolsRelease/update.txt"
         whereToSave = MyAppPath
+        btnstartupdate.Enabled = False
         BackgroundWorker1.RunWorkerAsync()
     End Sub
 

@@ -36,7 +36,10 @@ Public Class UpdaterTests
     <Fact>
     Public Sub StartDownloadsUpdateTxt()
         OnUiThread(Sub()
+                       Dim enabledWhileDownloading As Boolean = True
+                       AddHandler Global.WindowsApplication1.My.Forms.mainForm.Load, Sub(sender, e) enabledWhileDownloading = DirectCast(sender, mainForm).btnstartupdate.Enabled
                        Dim form As mainForm = StartUpdater("1.6", updateServer)
+                       Assert.False(enabledWhileDownloading)
                        Assert.Equal(File.ReadAllText(Path.Combine(updateServer, "CryToolsRelease", "update.txt")), File.ReadAllText(Path.Combine(programFolder, "CryTools", "update.txt")))
                        Assert.Equal("", form.Label4update.Text)
                        Assert.True(form.btnstartupdate.Enabled)
@@ -44,15 +47,47 @@ Public Class UpdaterTests
     End Sub
 
     <Fact>
-    Public Sub UpdateUnpacksReleaseAndEnds()
+    Public Sub MissingUpdateTxtLeavesStartUpdateOff()
         OnUiThread(Sub()
-                       Dim form As mainForm = StartUpdater("1.2", updateServer)
+                       Dim form As mainForm = StartUpdater("1.6", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "serves-nothing"))
+                       Assert.StartsWith("An error occurred while downloading file.", Assert.Single(messages))
+                       Assert.False(form.btnstartupdate.Enabled)
+                   End Sub)
+    End Sub
+
+    ' "" is a first run: no version saved.
+    <Theory, InlineData("1.2"), InlineData("")>
+    Public Sub UpdateUnpacksReleaseAndEnds(ByVal savedVersion As String)
+        OnUiThread(Sub()
+                       Dim form As mainForm = StartUpdater(savedVersion, updateServer)
                        form.btnstartupdate.PerformClick()
                        WaitUntil(Function() form.IsDisposed)
                        Assert.Equal({"Please Click OK and restart CryTools"}, messages)
                        Assert.True(form.IsDisposed)
                        Assert.True(File.Exists(unpacked))
                        Assert.True(File.Exists(Path.Combine(programFolder, "CryTools-ReleaseNotes.txt")))
+                   End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub UpdateFromServerSendingNoLengthUnpacksRelease()
+        OnUiThread(Sub()
+                       Dim form As mainForm = StartUpdater("1.2", updateServer)
+                       Dim noLength As New TcpListener(IPAddress.Loopback, 0)
+                       noLength.Start()
+                       noLength.BeginAcceptTcpClient(Sub(accepted)
+                                                         Using client As TcpClient = noLength.EndAcceptTcpClient(accepted)
+                                                             Dim reader As New StreamReader(client.GetStream())
+                                                             Do While reader.ReadLine() <> ""
+                                                             Loop
+                                                             Dim answer() As Byte = Text.Encoding.ASCII.GetBytes("HTTP/1.0 200 OK" & vbCrLf & vbCrLf).Concat(File.ReadAllBytes(Path.Combine(updateServer, "CryToolsRelease", "New", "Release.zip"))).ToArray()
+                                                             client.GetStream().Write(answer, 0, answer.Length)
+                                                         End Using
+                                                     End Sub, Nothing)
+                       WebRequest.DefaultWebProxy = New WebProxy("127.0.0.1", CType(noLength.LocalEndpoint, IPEndPoint).Port)
+                       form.btnstartupdate.PerformClick()
+                       WaitUntil(Function() form.IsDisposed)
+                       Assert.True(File.Exists(unpacked))
                    End Sub)
     End Sub
 
@@ -96,6 +131,21 @@ Public Class UpdaterTests
     End Sub
 
     <Fact>
+    Public Sub CorruptReleaseShowsError()
+        OnUiThread(Sub()
+                       Dim served As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "corrupt-release")
+                       Directory.CreateDirectory(Path.Combine(served, "CryToolsRelease", "New"))
+                       File.Copy(Path.Combine(updateServer, "CryToolsRelease", "update.txt"), Path.Combine(served, "CryToolsRelease", "update.txt"), True)
+                       File.WriteAllText(Path.Combine(served, "CryToolsRelease", "New", "Release.zip"), "not a zip archive")
+                       Dim form As mainForm = StartUpdater("1.2", served)
+                       form.btnstartupdate.PerformClick()
+                       WaitUntil(Function() Not form.BackgroundWorker1.IsBusy)
+                       Assert.StartsWith("An error occurred while unpacking the update.", Assert.Single(messages))
+                       Assert.False(File.Exists(unpacked))
+                   End Sub)
+    End Sub
+
+    <Fact>
     Public Sub CancelLeavesNoRelease()
         OnUiThread(Sub()
                        Dim form As mainForm = StartUpdater("1.2", updateServer)
@@ -118,6 +168,7 @@ Public Class UpdaterTests
         server.Start()
         WebRequest.DefaultWebProxy = New WebProxy("127.0.0.1", CType(listener.LocalEndpoint, IPEndPoint).Port)
         SaveSetting("CryTools", "ConfigPaths", "Version", version)
+        If version = "" Then DeleteSetting("CryTools", "ConfigPaths", "Version")
         Directory.CreateDirectory(Path.GetDirectoryName(releaseZip))
         closer.Interval = 50
         AddHandler closer.Tick, AddressOf CloseMessageBoxes
@@ -159,6 +210,7 @@ Public Class UpdaterTests
                         Finally
                             closer.Dispose()
                             Global.WindowsApplication1.My.Forms.mainForm = Nothing
+                            Global.WindowsApplication1.Module1.done = Nothing ' as in a new process: no update pending
                             finished.Set()
                         End Try
                     End Sub)
