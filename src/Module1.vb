@@ -2,12 +2,12 @@ Imports System.IO
 Imports ICSharpCode.SharpZipLib.Zip
 Imports ICSharpCode.SharpZipLib.Core
 Module Module1
-    Friend MyAppPath As String
-    Friend txtFileName As String
+    Friend updateTxtPath As String
+    Friend downloadUrl As String
     Friend CurrentVer As String
     Friend NewVer As String
     Friend strContents As String
-    Friend c2 As String
+    Friend installedVersion As String
     Friend done As String
     Friend filecount2 As String
     Friend whereToSave As String

@@ -20,7 +20,7 @@ Public Class mainForm
             MessageBox.Show("Please Click OK and restart CryTools", "Update successful")
             Application.Exit()
         End If
-        btnstartupdate.Enabled = File.Exists(MyAppPath)
+        btnstartupdate.Enabled = File.Exists(updateTxtPath)
     End Sub
 
     Sub ChangeTexts(ByVal length As Long, ByVal position As Integer, ByVal percent As Integer, ByVal speed As Double)
@@ -32,7 +32,7 @@ Public Class mainForm
         Dim response As Net.HttpWebResponse
         Dim request As Net.HttpWebRequest
         Try
-            request = WebRequest.Create(txtFileName)
+            request = WebRequest.Create(downloadUrl)
             response = request.GetResponse
         Catch ex As Exception
             MessageBox.Show("An error occurred while downloading file. Possibe causes:" & ControlChars.CrLf & "1) File doesn't exist" & ControlChars.CrLf & "2) Remote server error", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -87,14 +87,14 @@ Public Class mainForm
     End Sub
     Private Sub mainForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
         Try
-            c2 = GetSetting("CryTools", "ConfigPaths", "Version", "0")
+            installedVersion = GetSetting("CryTools", "ConfigPaths", "Version", "0")
         Catch ex As Exception
         End Try
         Label4update.Text = ""
-        MyAppPath = Application.StartupPath()
-        MyAppPath &= "\CryTools\update.txt"
-        txtFileName = "http://www.crytools-updates.example/CryToolsRelease/update.txt"
-        whereToSave = MyAppPath
+        updateTxtPath = Application.StartupPath()
+        updateTxtPath &= "\CryTools\update.txt"
+        downloadUrl = "http://www.crytools-updates.example/CryToolsRelease/update.txt"
+        whereToSave = updateTxtPath
         btnstartupdate.Enabled = False
         BackgroundWorker1.RunWorkerAsync()
     End Sub
@@ -106,8 +106,8 @@ Public Class mainForm
     Private Sub btnstartupdate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnstartupdate.Click
         btnstartupdate.Enabled = False
         done = "No"
-        Dim CurrentVer As Decimal = c2
-        Dim sr As New StreamReader(MyAppPath)
+        Dim CurrentVer As Decimal = installedVersion
+        Dim sr As New StreamReader(updateTxtPath)
         strContents = sr.ReadToEnd
         sr.Close()
         strContents = strContents.Substring(0, 3)
@@ -119,14 +119,14 @@ Public Class mainForm
         If CurrentVer < NewVer Then
             done = "Yes"
             Me.Label1update.Text = "Please wait, downloading update..."
-            txtFileName = "http://www.crytools-updates.example/CryToolsRelease/New/Release.zip"
+            downloadUrl = "http://www.crytools-updates.example/CryToolsRelease/New/Release.zip"
             whereToSave = Application.StartupPath & "\CryTools\LastestUpdate\Release.zip"
             BackgroundWorker1.RunWorkerAsync()
         End If
         If CurrentVer > NewVer Then
             done = "Yes"
             Me.Label1update.Text = "Please wait, downloading rollback..."
-            txtFileName = "http://www.crytools-updates.example/CryToolsRelease/New/Release.zip"
+            downloadUrl = "http://www.crytools-updates.example/CryToolsRelease/New/Release.zip"
             whereToSave = Application.StartupPath & "\CryTools\LastestUpdate\Release.zip"
             BackgroundWorker1.RunWorkerAsync()
         End If
