@@ -36,13 +36,12 @@ Public Class mainForm
             response = request.GetResponse
         Catch ex As Exception
             MessageBox.Show("An error occurred while downloading file. Possibe causes:" & ControlChars.CrLf & "1) File doesn't exist" & ControlChars.CrLf & "2) Remote server error", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
-            Dim cc As New DownloadCompleteSafe(AddressOf DownloadComplete)
-            Invoke(cc, True)
+            Invoke(New DownloadCompleteSafe(AddressOf DownloadComplete), True)
             Exit Sub
         End Try
         Dim resplength As Long = response.ContentLength
-        Dim cc2 As New ChangeTextsSafe(AddressOf ChangeTexts)
-        Invoke(cc2, New Object() {resplength, 0, 0, 0})
+        Dim showProgress As New ChangeTextsSafe(AddressOf ChangeTexts)
+        Invoke(showProgress, New Object() {resplength, 0, 0, 0})
         Dim writer As New IO.FileStream(whereToSave, IO.FileMode.Create)
         Dim timer As New Stopwatch
         Dim speed As Double = -1
@@ -54,10 +53,10 @@ Public Class mainForm
             End If
             timer.Start()
             Dim buffer(4095) As Byte
-            Dim innerPos As Integer = response.GetResponseStream.Read(buffer, 0, 4096)
+            Dim innerPos As Integer = response.GetResponseStream.Read(buffer, 0, buffer.Length)
             position += innerPos
-            Dim procent As Int16 = If(resplength > 0, Math.Round(CDbl(position) * 100 / CDbl(resplength)), 0)
-            Invoke(cc2, New Object() {resplength, position, procent, speed})
+            Dim percent As Int16 = If(resplength > 0, Math.Round(CDbl(position) * 100 / resplength), 0)
+            Invoke(showProgress, New Object() {resplength, position, percent, speed})
             If innerPos = 0 Then Exit Do
             writer.Write(buffer, 0, innerPos)
             timer.Stop()
@@ -74,12 +73,10 @@ Public Class mainForm
 
         If Me.BackgroundWorker1.CancellationPending Then
             File.Delete(whereToSave)
-            Dim cc3 As New DownloadCompleteSafe(AddressOf DownloadComplete)
-            Invoke(cc3, True)
+            Invoke(New DownloadCompleteSafe(AddressOf DownloadComplete), True)
         Else
-            Dim cc4 As New DownloadCompleteSafe(AddressOf DownloadComplete)
             Try
-                Invoke(cc4, False)
+                Invoke(New DownloadCompleteSafe(AddressOf DownloadComplete), False)
             Catch ex As Exception
                 MessageBox.Show("An error occurred while unpacking the update." & ControlChars.CrLf & ex.GetBaseException.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End Try
