@@ -18,9 +18,9 @@ Module Module1
         Dim s As New ZipInputStream(File.OpenRead(filename))
         Dim z As ZipEntry
         z = s.GetNextEntry
-        Dim x As Integer = 0
+        Dim fileCount As Integer = 0
         Do Until IsNothing(z)
-            x += 1
+            fileCount += 1
             z = s.GetNextEntry
         Loop
         s.Close()
@@ -29,7 +29,7 @@ Module Module1
         Dim fz As New FastZip(events)
         mainForm.ProgressBar1update.Value = 0
         mainForm.ProgressBar1update.Maximum = 1000
-        mainForm.ProgressBar1update.Step = 1000 / x
+        mainForm.ProgressBar1update.Step = mainForm.ProgressBar1update.Maximum / fileCount
         events.ProcessFile = New ProcessFileHandler(AddressOf ProcessFile)
         fz.CreateEmptyDirectories = True
         Dim extractpath As String = Application.StartupPath() & "\"
